@@ -21,7 +21,7 @@ Partial Class EMR_ImageUpload
     End Sub
     Private Function FileUpload(ByVal FtpUserName As String, ByVal FtpPassword As String, ByVal FileName As String, ByVal sFilePath As String, ByVal sFtpPath As String) As Boolean
         Try
-            Dim sFileNameArray As String() = FileName.Split(".")
+            Dim sFileNameArray As String() = Path.GetFileName(FileName).Split(".")
             Dim SaveFileName As String = Request("PT_NO") & "_" & DateTime.Now.ToString("ddMMyyyyhhmmss") & "_" & Rnd(1500).ToString().Replace(".", "") & "_F" & Right(Web.HttpContext.Current.Session.SessionID, 5).ToUpper()
             If sFileNameArray.Length > 1 Then
                 SaveFileName = SaveFileName & "." & sFileNameArray(1)
@@ -139,7 +139,7 @@ Partial Class EMR_ImageUpload
                     SrcImage.Dispose()
 
 
-                    DestImage.Save((Server.MapPath("..") & sImagePath).Replace("/", "\"), ImgFormat)
+                    DestImage.Save((Server.MapPath("..") & sImagePath).Replace("/", Path.DirectorySeparatorChar), ImgFormat)
 
 
                     obj.Width = TargetWidth

@@ -12,6 +12,7 @@ Namespace ASP
     <CompilerGlobalScope()>
     Public Class emr_imageupload_aspx
         Inherits Global.EMR_ImageUpload
+        Implements System.Web.SessionState.IRequiresSessionState
 
         ''' <summary>
         ''' These are shared by every instance and request. They are filled once by the first
