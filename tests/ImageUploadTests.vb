@@ -62,13 +62,20 @@ Public Class ImageUploadTests
 
     <Fact>
     Public Sub OpenPage_SignedIn_WritesStaticHtmlWithEncodedQueryValues()
-        Dim html As String = New PageClient("PT_NO=P0001&DoCode=" & WebUtility.UrlEncode("O'Neil & ""x""") & "&Popup=1").Open()
+        Dim page As New PageClient("PT_NO=P0001&DoCode=" & WebUtility.UrlEncode("O'Neil & ""x""") & "&Popup=1")
+        Dim html As String = page.Open()
         Assert.StartsWith("<!DOCTYPE html>", html)
         Assert.Contains("var DoCode = 'O&#39;Neil &amp; &quot;x&quot;';", html)
         Assert.Contains("var Popup = '1';", html)
         Assert.Contains("value=""Choose Photo""", html)
         Assert.Contains("<div id=""UpdatePanel5"">", html)
         Assert.EndsWith("</body>" & vbCrLf & "</html>" & vbCrLf, html)
+        ' The client script that drives the page (jQuery, Jcrop) is served from the site's Scripts folder.
+        Dim scripts As MatchCollection = Regex.Matches(html, "src=""\.\.(/Scripts/[^""]+)""")
+        Assert.Equal(2, scripts.Count)
+        For Each script As Match In scripts
+            Assert.Equal(HttpStatusCode.OK, page.Client.GetAsync(script.Groups(1).Value).Result.StatusCode)
+        Next
     End Sub
 
     <Fact>
