@@ -90,7 +90,7 @@ Public Class ImageUploadTests
         Dim name As String = "upload_" & Guid.NewGuid().ToString("N") & ".png"
         Dim html As String = Upload(New PageClient("PT_NO=P0001"), name, Png(1280, 960))
         Assert.Equal(New Size(1280, 960), PixelSize(Path.Combine(TempFolder, name)))
-        Assert.Matches("<img src=""../Documents/Temp/" & name & """ id=""imgUpload"" style=""width:640px;""", html)
+        Assert.Contains("<img src=""../Documents/Temp/" & name & """ id=""imgUpload"" style=""width:640px;""", html)
         Assert.Contains("<img src=""../Documents/Temp/" & name & """ id=""imgPreview""", html)
     End Sub
 
@@ -109,7 +109,7 @@ Public Class ImageUploadTests
         Upload(page, wide, Png(1280, 960))
         Dim html As String = Crop(page, 10, 20, 100, 50)
         Assert.Equal(New Size(200, 100), PixelSize(Path.Combine(TempFolder, wide)))
-        Assert.Matches("id=""btnSave"" class=""NewButton"" style=""display:block;", html)
+        Assert.Contains("id=""btnSave"" class=""NewButton"" style=""display:block;", html)
 
         Dim sized As String = "sized_" & Guid.NewGuid().ToString("N") & ".png"
         page = New PageClient("PT_NO=P0001&Width=120&Height=160")
