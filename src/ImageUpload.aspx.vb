@@ -22,9 +22,9 @@ Partial Class EMR_ImageUpload
     Private Function FileUpload(ByVal FtpUserName As String, ByVal FtpPassword As String, ByVal FileName As String, ByVal sFilePath As String, ByVal sFtpPath As String) As Boolean
         Try
             Dim sFileNameArray As String() = Path.GetFileName(FileName).Split(".")
-            Dim SaveFileName As String = Request("PT_NO") & "_" & DateTime.Now.ToString("ddMMyyyyhhmmss") & "_" & Rnd(1500).ToString().Replace(".", "") & "_F" & Right(Web.HttpContext.Current.Session.SessionID, 5).ToUpper()
+            Dim SaveFileName As String = Path.GetFileName(Replace(Request("PT_NO"), "\", "/")) & "_" & DateTime.Now.ToString("ddMMyyyyhhmmss") & "_" & Rnd(1500).ToString().Replace(".", "") & "_F" & Right(Web.HttpContext.Current.Session.SessionID, 5).ToUpper()
             If sFileNameArray.Length > 1 Then
-                SaveFileName = SaveFileName & "." & sFileNameArray(1)
+                SaveFileName = SaveFileName & "." & sFileNameArray(sFileNameArray.Length - 1)
             End If
             Me.ViewState("SaveFileName") = SaveFileName
             If FolderCreate(sFtpPath, FtpUserName, FtpPassword) = True Then
@@ -49,10 +49,11 @@ Partial Class EMR_ImageUpload
             ftpstream.Close()
         Catch ftpEx As System.Net.WebException
             Dim response As System.Net.FtpWebResponse = ftpEx.Response
-            If response.StatusCode = System.Net.FtpStatusCode.ActionNotTakenFileUnavailable Then
+            If response IsNot Nothing AndAlso response.StatusCode = System.Net.FtpStatusCode.ActionNotTakenFileUnavailable Then
+                response.Close()
                 Return True
             Else
-                response.Close()
+                If response IsNot Nothing Then response.Close()
                 Dim clsGen As GenFunction = New GenFunction
                 clsGen.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ftpEx.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ftpEx, "", "")
 
@@ -82,6 +83,7 @@ Partial Class EMR_ImageUpload
             Call objRequestStream.Write(FileBuffer, 0, FileBuffer.Length)
             Call objRequestStream.Close()
             Dim ftpResponse As System.Net.FtpWebResponse = ftpRequest.GetResponse()
+            ftpResponse.Close()
             Return True
 
         Catch ex As System.Net.WebException
@@ -98,6 +100,7 @@ Partial Class EMR_ImageUpload
             ftpRequest.Method = System.Net.WebRequestMethods.Ftp.DeleteFile
             ftpRequest.Credentials = New System.Net.NetworkCredential(UserName, Password)
             Dim ftpResponse As System.Net.FtpWebResponse = ftpRequest.GetResponse()
+            ftpResponse.Close()
             If ftpResponse.StatusCode = System.Net.FtpStatusCode.FileActionOK Then
                 Return True
             Else
@@ -111,8 +114,9 @@ Partial Class EMR_ImageUpload
     Private Function CropImage(ByVal sImagePath As String, ByVal x1 As Integer, ByVal y1 As Integer, ByVal Width As Integer, ByVal Height As Integer, Optional ByVal TargetWidth As Integer = 0, Optional ByVal TargetHeight As Integer = 0) As CropSuccessData
         Dim Ratio As Single = 0
         Dim obj As New CropSuccessData
+        Dim SrcImage As Bitmap = Nothing
         Try
-            Dim SrcImage As Bitmap = Bitmap.FromFile(Server.MapPath("..") & "/" & sImagePath)
+            SrcImage = Bitmap.FromFile(Server.MapPath("..") & "/" & sImagePath)
             If SrcImage.Width > 640 Then
                 Ratio = SrcImage.Width / 640
                 If Ratio <= 0 Then
@@ -152,7 +156,7 @@ Partial Class EMR_ImageUpload
             obj.Success = False
             Return obj
         Finally
-
+            If SrcImage IsNot Nothing Then SrcImage.Dispose()
         End Try
 
     End Function
@@ -171,7 +175,7 @@ Partial Class EMR_ImageUpload
 
     Protected Sub btnUploadImage_Click(sender As Object, e As EventArgs) Handles btnUploadImage.Click
         Try
-            Dim sUploadName As String = Path.GetFileName(FileUpload1.FileName)
+            Dim sUploadName As String = Guid.NewGuid().ToString("N") & "_" & Path.GetFileName(FileUpload1.FileName)
             If FileUpload1.HasFile() AndAlso IsImageFileName(sUploadName) Then
                 FileUpload1.SaveAs(Server.MapPath("..") & "/Documents/Temp/" & sUploadName)
                 imgUpload.Src = "../Documents/Temp/" & sUploadName
@@ -191,9 +195,10 @@ Partial Class EMR_ImageUpload
     End Sub
     Private Function SaveCanvasImage(ByVal ImageData As String, ByVal ImagePath As String) As Boolean
         Try
+            Dim ImageBytes As Byte() = Convert.FromBase64String(ImageData)
             Dim fs As FileStream = New FileStream(ImagePath, FileMode.Create)
             Dim bw As BinaryWriter = New BinaryWriter(fs)
-            bw.Write(Convert.FromBase64String(ImageData))
+            bw.Write(ImageBytes)
             bw.Close()
             bw.Dispose()
             fs.Close()
@@ -247,8 +252,8 @@ Partial Class EMR_ImageUpload
                     Else
                         imgUpload.Style.Item("width") = "auto"
                     End If
+                    btnSave.Style.Item("display") = "block"
                 End If
-                btnSave.Style.Item("display") = "block"
             End If
 
         Catch ex As Exception
@@ -275,11 +280,17 @@ Partial Class EMR_ImageUpload
                 If True = PatientBll.UpdatePatientPhoto(Request("PT_NO"), Me.ViewState("SaveFileName"), Session("UserCode")) Then
                     Session("PatientPhoto") = Me.ViewState("SaveFileName")
                     imgUpload.Src = objHospitalSettings.WebImagePath & "/PatientPhoto/" & Me.ViewState("SaveFileName")
+                Else
+                    blnUploaded = False
                 End If
             End If
             btnSave.Style.Item("display") = "none"
-            clsGen.RunScript(Me, "ShowError('Info','Photo updated');", True)
-            clsGen.RunScript(Me, "RefreshPatientInfo()", False)
+            If blnUploaded = True Then
+                clsGen.RunScript(Me, "ShowError('Info','Photo updated');", True)
+                clsGen.RunScript(Me, "RefreshPatientInfo()", False)
+            Else
+                clsGen.RunScript(Me, "ShowError('Error','Failed to update photo');", True)
+            End If
         Catch ex As Exception
             clsGen.RunScript(Me, "ShowError('Error','Failed to update photo');", True)
             clsGen.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")

@@ -44,6 +44,11 @@ Public Class ImageUploadTests
         Return page.Post(Fields("btnUploadImage", ""), name, bytes)
     End Function
 
+    ''' <summary>The file in the site of the photo that the answer shows in imgUpload.</summary>
+    Private Shared Function Shown(html As String) As String
+        Return Site & Regex.Match(html, "<img src=""\.\.(/Documents/[^""]+)"" id=""imgUpload""").Groups(1).Value
+    End Function
+
     Private Shared Function Crop(page As PageClient, x As Integer, y As Integer, w As Integer, h As Integer) As String
         Return page.Post(Fields("btnCrop", "Crop", "x1", x.ToString(), "y1", y.ToString(), "w", w.ToString(), "h", h.ToString()))
     End Function
@@ -87,35 +92,36 @@ Public Class ImageUploadTests
 
     <Fact>
     Public Sub UploadPhoto_SavesItAndShowsItAt640px()
-        Dim name As String = "upload_" & Guid.NewGuid().ToString("N") & ".png"
-        Dim html As String = Upload(New PageClient("PT_NO=P0001"), name, Png(1280, 960))
-        Assert.Equal(New Size(1280, 960), PixelSize(Path.Combine(TempFolder, name)))
-        Assert.Contains("<img src=""../Documents/Temp/" & name & """ id=""imgUpload"" style=""width:640px;""", html)
-        Assert.Contains("<img src=""../Documents/Temp/" & name & """ id=""imgPreview""", html)
+        Dim html As String = Upload(New PageClient("PT_NO=P0001"), "upload.png", Png(1280, 960))
+        Dim src As String = Regex.Match(html, "<img src=""\.\.(/Documents/Temp/[^""]*upload\.png)"" id=""imgUpload"" style=""width:640px;""").Groups(1).Value
+        Assert.NotEmpty(src)
+        Assert.Contains("<img src="".." & src & """ id=""imgPreview""", html)
+        ' Another user's photo of the same name gets a file of its own.
+        Dim other As String = Shown(Upload(New PageClient("PT_NO=P0002"), "upload.png", Png(40, 30)))
+        Assert.Equal(New Size(1280, 960), PixelSize(Site & src))
+        Assert.Equal(New Size(40, 30), PixelSize(other))
     End Sub
 
     <Fact>
     Public Sub UploadFile_NotAnImage_IsIgnored()
         Dim name As String = "notes_" & Guid.NewGuid().ToString("N") & ".txt"
         Dim html As String = Upload(New PageClient("PT_NO=P0001"), name, Png(10, 10))
-        Assert.False(File.Exists(Path.Combine(TempFolder, name)))
+        Assert.Empty(Directory.GetFiles(TempFolder, "*" & name))
         Assert.DoesNotContain(name, html)
     End Sub
 
     <Fact>
     Public Sub CropUploadedPhoto_ScalesTheViewsCoordinates_OrTakesTheQuerysSize()
-        Dim wide As String = "wide_" & Guid.NewGuid().ToString("N") & ".png"
         Dim page As New PageClient("PT_NO=P0001")
-        Upload(page, wide, Png(1280, 960))
+        Dim wide As String = Shown(Upload(page, "wide.png", Png(1280, 960)))
         Dim html As String = Crop(page, 10, 20, 100, 50)
-        Assert.Equal(New Size(200, 100), PixelSize(Path.Combine(TempFolder, wide)))
+        Assert.Equal(New Size(200, 100), PixelSize(wide))
         Assert.Contains("id=""btnSave"" class=""NewButton"" style=""display:block;", html)
 
-        Dim sized As String = "sized_" & Guid.NewGuid().ToString("N") & ".png"
         page = New PageClient("PT_NO=P0001&Width=120&Height=160")
-        Upload(page, sized, Png(400, 300))
+        Dim sized As String = Shown(Upload(page, "sized.png", Png(400, 300)))
         Crop(page, 0, 0, 90, 120)
-        Assert.Equal(New Size(120, 160), PixelSize(Path.Combine(TempFolder, sized)))
+        Assert.Equal(New Size(120, 160), PixelSize(sized))
     End Sub
 
     <Fact>
@@ -131,17 +137,17 @@ Public Class ImageUploadTests
 
     <Fact>
     Public Sub SavePhoto_SendsItByFtpAndStoresItsNameOnThePatient()
-        Dim name As String = "save_" & Guid.NewGuid().ToString("N") & ".png"
         Dim page As New PageClient("PT_NO=P0002", "NURSE7")
-        Upload(page, name, Png(300, 200))
+        ' A name with two dots keeps its last part as the extension.
+        Dim temp As String = Shown(Upload(page, "save.2026.png", Png(300, 200)))
         Crop(page, 0, 0, 150, 100)
-        Dim cropped As Byte() = File.ReadAllBytes(Path.Combine(TempFolder, name))
+        Dim cropped As Byte() = File.ReadAllBytes(temp)
         Dim html As String = page.Post(Fields("btnSave", "Save Photo"))
 
         Dim saved As String = Regex.Match(html, "<img src=""\.\./Documents/PatientPhoto/(P0002_\d{14}_\d+_F\w{5}\.png)"" id=""imgUpload""").Groups(1).Value
         Assert.NotEmpty(saved)
         Assert.Equal(cropped, File.ReadAllBytes(Path.Combine(Site, "Documents", "PatientPhoto", saved)))
-        Assert.False(File.Exists(Path.Combine(TempFolder, name)))
+        Assert.False(File.Exists(temp))
         Assert.Equal(saved, Query("SELECT photo_file_name FROM patient WHERE pt_no = @p0", "P0002"))
         Assert.Equal("NURSE7", Query("SELECT photo_updated_by FROM patient WHERE pt_no = @p0", "P0002"))
         Assert.Contains("ShowError('Info','Photo updated');", html)
@@ -149,20 +155,23 @@ Public Class ImageUploadTests
     End Sub
 
     <Fact>
-    Public Sub SavePhoto_FtpServerUnreachable_WritesTheLog()
+    Public Sub SavePhoto_FtpServerUnreachable_SaysItFailedAndWritesTheLog()
         Dim log As String = Path.Combine(Site, "App_Data", "ErrorLog.txt")
         Dim before As Integer = If(File.Exists(log), File.ReadAllLines(log).Length, 0)
         Dim ftp As String = Query("SELECT ftp_image_path FROM hospital_settings WHERE hospital_id = 1")
         ' A port on this machine that nothing listens on.
         Query("UPDATE hospital_settings SET ftp_image_path = @p0 WHERE hospital_id = 1", New Uri(ftp).GetLeftPart(UriPartial.Scheme) & "127.0.0.1:1")
+        Dim html As String
         Try
             Dim page As New PageClient("PT_NO=P0001")
-            Upload(page, "unsent_" & Guid.NewGuid().ToString("N") & ".png", Png(50, 50))
-            page.Post(Fields("btnSave", "Save Photo"))
+            Upload(page, "unsent.png", Png(50, 50))
+            html = page.Post(Fields("btnSave", "Save Photo"))
         Finally
             Query("UPDATE hospital_settings SET ftp_image_path = @p0 WHERE hospital_id = 1", ftp)
         End Try
         Dim added As String() = File.ReadAllLines(log).Skip(before).ToArray()
         Assert.Contains(added, Function(line) line.Contains("Method : FileUpload"))
+        Assert.Contains("ShowError('Error','Failed to update photo');", html)
+        Assert.DoesNotContain("Photo updated", html)
     End Sub
 End Class
