@@ -20,7 +20,7 @@ Namespace ASP
         ''' </summary>
         Private Shared initialized As Boolean
         Private Shared stringResource As Object
-        Private Shared fileDependencies As Object
+        Private Shared Shadows fileDependencies As Object
 
         <DebuggerNonUserCode()>
         Public Sub New()
@@ -258,65 +258,41 @@ Namespace ASP
 
         <DebuggerNonUserCode()>
         Private Sub BuildUpdatePanelContent(container As Control)
-            Dim canvasCropControl As HtmlInputButton
-            Dim y2Control, wControl, hControl, aspectXControl, aspectYControl, canvasImageControl As HtmlInputHidden
-            Dim previewControl As HtmlImage
-            Dim uploadControl As FileUpload
-            Dim uploadImageControl, cropControl As Button
-            Dim uploadedImageControl As HtmlImage
-            Dim saveControl As Button
-            Dim x1Control, x2Control, y1Control As HtmlInputHidden
             Dim parser As IParserAccessor = container
             ' Offset 0, length 361 into stringResource. The next slice starts at 361 because 0 +
             ' 361 = 361.
             parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(0, 361, True))
-            canvasCropControl = BuildControlbtnCanvasCrop()
-            parser.AddParsedSubObject(canvasCropControl)
+            parser.AddParsedSubObject(BuildControlbtnCanvasCrop())
             parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(361, 367, True))
-            uploadControl = BuildControlFileUpload1()
-            parser.AddParsedSubObject(uploadControl)
+            parser.AddParsedSubObject(BuildControlFileUpload1())
             parser.AddParsedSubObject(New LiteralControl("                  " & vbCrLf & "                    "))
-            uploadImageControl = BuildControlbtnUploadImage()
-            parser.AddParsedSubObject(uploadImageControl)
+            parser.AddParsedSubObject(BuildControlbtnUploadImage())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                      "))
-            cropControl = BuildControlbtnCrop()
-            parser.AddParsedSubObject(cropControl)
+            parser.AddParsedSubObject(BuildControlbtnCrop())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                   </div>" & vbCrLf & "                   <div id=""divImageContainer"">" & vbCrLf & "                     "))
-            uploadedImageControl = BuildControlimgUpload()
-            parser.AddParsedSubObject(uploadedImageControl)
+            parser.AddParsedSubObject(BuildControlimgUpload())
             parser.AddParsedSubObject(New LiteralControl("<br/>" & vbCrLf & "                     "))
-            saveControl = BuildControlbtnSave()
-            parser.AddParsedSubObject(saveControl)
+            parser.AddParsedSubObject(BuildControlbtnSave())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                    </div> " & vbCrLf & "                         "))
-            x1Control = BuildControlx1()
-            parser.AddParsedSubObject(x1Control)
+            parser.AddParsedSubObject(BuildControlx1())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                        "))
-            x2Control = BuildControlx2()
-            parser.AddParsedSubObject(x2Control)
+            parser.AddParsedSubObject(BuildControlx2())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                        "))
-            y1Control = BuildControly1()
-            parser.AddParsedSubObject(y1Control)
+            parser.AddParsedSubObject(BuildControly1())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                        "))
-            y2Control = BuildControly2()
-            parser.AddParsedSubObject(y2Control)
+            parser.AddParsedSubObject(BuildControly2())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                        "))
-            wControl = BuildControlw()
-            parser.AddParsedSubObject(wControl)
+            parser.AddParsedSubObject(BuildControlw())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                        "))
-            hControl = BuildControlh()
-            parser.AddParsedSubObject(hControl)
+            parser.AddParsedSubObject(BuildControlh())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                        "))
-            aspectXControl = BuildControltxtAspectRatioX()
-            parser.AddParsedSubObject(aspectXControl)
+            parser.AddParsedSubObject(BuildControltxtAspectRatioX())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                        "))
-            aspectYControl = BuildControltxtAspectRatioY()
-            parser.AddParsedSubObject(aspectYControl)
+            parser.AddParsedSubObject(BuildControltxtAspectRatioY())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                        "))
-            canvasImageControl = BuildControltxtCanvasImage()
-            parser.AddParsedSubObject(canvasImageControl)
+            parser.AddParsedSubObject(BuildControltxtCanvasImage())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                    " & vbCrLf & "                  </div>" & vbCrLf & "                    <div id=""preview-pane"" style=""display:none"">" & vbCrLf & "                    <div class=""preview-container"">" & vbCrLf & "                      "))
-            previewControl = BuildControlimgPreview()
-            parser.AddParsedSubObject(previewControl)
+            parser.AddParsedSubObject(BuildControlimgPreview())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                    </div>" & vbCrLf & "                  </div>" & vbCrLf & "             "))
         End Sub
 
@@ -339,10 +315,8 @@ Namespace ASP
 
         <DebuggerNonUserCode()>
         Private Sub BuildUpdatePanelTriggers(triggers As UpdatePanelTriggerCollection)
-            Dim cropTrigger As PostBackTrigger = BuildCropTrigger()
-            triggers.Add(cropTrigger)
-            Dim uploadTrigger As PostBackTrigger = BuildUploadTrigger()
-            triggers.Add(uploadTrigger)
+            triggers.Add(BuildCropTrigger())
+            triggers.Add(BuildUploadTrigger())
         End Sub
 
         <DebuggerNonUserCode()>
@@ -362,23 +336,17 @@ Namespace ASP
             Dim form As New HtmlForm()
             form1 = form
             form.ID = "form1"
-            Dim managerControl As ScriptManager
-            Dim progressControl As UpdateProgress
-            Dim panelControl As UpdatePanel
             Dim parser As IParserAccessor = form
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    "))
             ' The ScriptManager is placed first in the form, ahead of every control that needs it.
-            managerControl = BuildControlScriptManager1()
-            parser.AddParsedSubObject(managerControl)
+            parser.AddParsedSubObject(BuildControlScriptManager1())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    "))
-            progressControl = BuildControlupdateProgress1()
-            parser.AddParsedSubObject(progressControl)
+            parser.AddParsedSubObject(BuildControlupdateProgress1())
             ' This slice starts at 728 because 361 + 367 = 728. All the slices in stringResource
             ' are back to back: 728 + 793 = 1521, 1521 + 1241 = 2762 and 2762 + 1368 = 4130, which
             ' are the offsets used in RenderPage. Changing one length shifts every later offset.
             parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(728, 793, True))
-            panelControl = BuildControlUpdatePanel5()
-            parser.AddParsedSubObject(panelControl)
+            parser.AddParsedSubObject(BuildControlUpdatePanel5())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "      " & vbCrLf & "        </div>   " & vbCrLf & "    "))
             Return form
         End Function
@@ -386,9 +354,8 @@ Namespace ASP
         <DebuggerNonUserCode()>
         Private Sub BuildControlTree(page As emr_imageupload_aspx)
             InitializeCulture()
-            Dim formControl As HtmlForm = BuildControlform1()
             Dim parser As IParserAccessor = page
-            parser.AddParsedSubObject(formControl)
+            parser.AddParsedSubObject(BuildControlform1())
             ' After this, RenderPage writes the page output in place of the default rendering of
             ' child controls.
             page.SetRenderMethodDelegate(New RenderMethod(AddressOf RenderPage))
