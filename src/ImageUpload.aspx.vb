@@ -45,8 +45,8 @@ Partial Class EMR_ImageUpload
             ftp.Credentials = New System.Net.NetworkCredential(userName, pass)
             ftp.Method = System.Net.WebRequestMethods.Ftp.MakeDirectory
             ftp.KeepAlive = False
-            Dim ftpstream As System.Net.FtpWebResponse = ftp.GetResponse()
-            ftpstream.Close()
+            Dim ftpResponse As System.Net.FtpWebResponse = ftp.GetResponse()
+            ftpResponse.Close()
         Catch ftpEx As System.Net.WebException
             Dim response As System.Net.FtpWebResponse = ftpEx.Response
             If response IsNot Nothing AndAlso response.StatusCode = System.Net.FtpStatusCode.ActionNotTakenFileUnavailable Then
@@ -87,7 +87,6 @@ Partial Class EMR_ImageUpload
             Return True
 
         Catch ex As System.Net.WebException
-            Dim response As System.Net.FtpWebResponse = ex.Response
             Dim clsGen As GenFunction = New GenFunction
             clsGen.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
             Throw
@@ -236,8 +235,7 @@ Partial Class EMR_ImageUpload
         Dim clsGen As New GenFunction
         Try
             Dim objSuccess As New CropSuccessData
-            Dim FileName As String = ""
-            FileName = "/Documents/Temp/Camera_" & DateTime.Now.ToString("ddMMyyyyhhmmss") & "_" & Rnd(1500).ToString().Replace(".", "") & ".png"
+            Dim FileName As String = "/Documents/Temp/Camera_" & DateTime.Now.ToString("ddMMyyyyhhmmss") & "_" & Rnd(1500).ToString().Replace(".", "") & ".png"
             Me.ViewState("FileName") = FileName
             If SaveCanvasImage(txtCanvasImage.Value, Server.MapPath("..") & FileName) Then
                 If Len(Request("Width")) > 0 And Len(Request("Height")) > 0 Then
